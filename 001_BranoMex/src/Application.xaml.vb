@@ -1,0 +1,189 @@
+Imports System.IO
+Imports System.Net
+Imports System.Globalization
+Imports System.Threading
+Imports System.Windows
+Imports System.Windows.Controls
+Class Application
+    Inherits System.Windows.Application
+
+    Friend ReadOnly Property Info() As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        Get
+            Return New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly)
+        End Get
+    End Property
+
+    Dim mut As Mutex
+
+    Private Async Sub Application_Startup(sender As Object, e As System.Windows.StartupEventArgs) Handles Me.Startup
+
+        'устанавливаем шаблон региональных настроек (дата и число) - формат ru-RU по умолчанию
+        Try
+            ' The original culture is saved before ru-RU is forced, so it stays available to the
+            ' rest of the program.
+            _defaultCulture = CultureInfo.CurrentCulture : Thread.CurrentThread.CurrentCulture = _ruCulture
+            Thread.CurrentThread.CurrentUICulture = _ruCulture
+        Catch ex As Exception
+        End Try
+
+        _appDirectory = AppDomain.CurrentDomain.BaseDirectory
+        _logFile = Path.Combine(_appDirectory,
+                                "Logs",
+                                $"{Date.Now.Day}.{Date.Now.Month}.{Date.Now.Year} {Date.Now.Hour}-{Date.Now.Minute}-{Date.Now.Second} {Date.Now.Millisecond}.log")
+
+        ' Argument matching is case-sensitive. Only "start" or "START" switches off the GUI, and
+        ' only "timer" sets timer mode.
+        _isTimer = e.Args.Contains("timer")
+        _isGUI = Not e.Args.Contains("start") AndAlso Not e.Args.Contains("START")
+
+        'проверяем в каталоге приложения папку Logs и создаём ее при отсутствии
+        Try
+            ' If the Logs folder cannot be created, the failure goes to the Windows Application
+            ' event log and the process exits. The message box appears only in GUI mode, so
+            ' unattended runs never wait on a dialog.
+            Directory.CreateDirectory(Path.Combine(_appDirectory, "Logs"))
+            AddToLog("Запуск BranoMex.", True, True, True)
+        Catch ex As Exception
+            If _isGUI Then
+                Try
+                    MsgBox(String.Format("Утилита должна иметь возможность создания файлов в папке {0}. {1}",
+                                         Path.Combine(_appDirectory, "Logs"),
+                                         Environment.NewLine + Environment.NewLine + ex.Message),
+                           vbExclamation)
+                Catch
+                End Try
+            End If
+            Using Log As New Diagnostics.EventLog("Application")
+                Log.Source = "Application"
+                Log.WriteEntry($"BranoMex error: {ex.Message}", EventLogEntryType.Error)
+            End Using
+            Shutdown()
+            Exit Sub
+        End Try
+
+        Try
+            Dim createdNew As Boolean
+            Try
+                ' The mutex is created as initially owned and kept in a field for the whole run.
+                ' If creation throws, createdNew stays False and the run is treated as a second
+                ' copy.
+                mut = New Mutex(True, "Global\BranoMex", createdNew)
+            Catch ex As Exception
+                AddToLog(ex.Message, True, True, True)
+            End Try
+
+            If My.Settings.UpgradeRequired Then
+                ' This migrates user settings from a previous build once, then clears the flag so
+                ' it does not repeat.
+                My.Settings.Upgrade() : My.Settings.UpgradeRequired = False : My.Settings.Save()
+            End If
+
+            _pathAppConfig = Path.Combine(_appDirectory, "Config.ini")
+            ' Config.ini is created empty when missing, before the defaults below are written to
+            ' it.
+            If Not File.Exists(_pathAppConfig) Then File.Create(_pathAppConfig).Dispose()
+            IniAdd(_pathAppConfig, "proxyMode", "auto", "Настройки подключения: proxyMode = auto (использовать системные настройки) | proxyMode = manual (использовать прокси-сервер указанный в поле proxyServer).")
+            IniAdd(_pathAppConfig, "proxyServer", "", "Адрес прокси-сервера: proxyServer = <host:port> (используется, только если proxyMode = manual).")
+            IniAdd(_pathAppConfig, "proxyUser", "", "Пользователь прокси-сервера.")
+            IniAdd(_pathAppConfig, "proxyPassword", "", "Пароль к прокси-серверу.")
+            IniAdd(_pathAppConfig, "URL", "https://solratra.ru", "Сервер обновлений.")
+            IniAdd(_pathAppConfig, "pathToPK", "", "Путь к программному комплексу Кодекс/Техэксперт.")
+            IniAdd(_pathAppConfig, "pathToBase", "", "Путь к базам данных (папка Base).")
+            IniAdd(_pathAppConfig, "pathToOperup", "", "Путь к томам оперативных обновлений *.ud6 (папка Operup).")
+            IniAdd(_pathAppConfig, "regNumber", "", "Регистрационный номер обновляемого комплекта.")
+            IniAdd(_pathAppConfig, "kServerURL", "", "Веб-адрес обновляемого Кодекс-Сервера.")
+            IniAdd(_pathAppConfig, "updateMode", "direct", "Режим обновления БД: updateMode = temp (обновление через временную папку) | updateMode = direct (обновление напрямую в папку Base).")
+            IniAdd(_pathAppConfig, "pathToTemp", "", "Путь к временной папке.")
+            IniAdd(_pathAppConfig, "ignoreAnnualUpd", "No", "Игнорировать скачивание и проверку томов обновляемых раз в год (Yes | No).")
+            IniAdd(_pathAppConfig, "cleanBaseFolder", "Yes", "Удалять лишние файлы в папке Base (Yes | No).")
+            IniAdd(_pathAppConfig, "stopAllServers", "No", "Переводить в режим тех. обслуживания все запущенные Кодекс-Серверы (Yes | No).")
+
+            ' проверяем в каталоге приложения наличие файла srvdata
+            _pathSrvData = Path.Combine(_appDirectory, "srvdata")
+            If Not File.Exists(_pathSrvData) Then File.Create(_pathSrvData).Dispose()
+            IniAdd(_pathSrvData, "startHours", CStr(20), "")
+            IniAdd(_pathSrvData, "startMinutes", CStr(0), "")
+            IniAdd(_pathSrvData, "useDate", CStr(Date.Now.Date), "")
+            IniAdd(_pathSrvData, "useCount", CStr(0), "")
+            IniAdd(_pathSrvData, "siDate", "", "")
+            IniAdd(_pathSrvData, "siCount", CStr(0), "")
+
+            ' The configuration is read only after the defaults are in place.
+            ConfigRead()
+            LoopProtection()
+
+            Try
+                'инициируем настройки протокола TLS 
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+                ' Tls11, Tls12 and 12288 are added only if the running framework's enum defines
+                ' that value (768, 3072, 12288). Older runtimes keep plain Tls.
+                For Each enumValue As SecurityProtocolType In [Enum].GetValues(GetType(SecurityProtocolType))
+                    If enumValue.GetHashCode = 768 Then ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls11
+                    If enumValue.GetHashCode = 3072 Then ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
+                    If enumValue.GetHashCode = 12288 Then ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or CType(12288, SecurityProtocolType)
+                Next
+            Catch ex As NotSupportedException
+                AddToLog($"Внимание! Во время настройки протокола безопасности возникла ошибка. {ex.Message}", True, True, True)
+            End Try
+            ' A certificate is accepted only when it has no policy errors.
+            ServicePointManager.ServerCertificateValidationCallback = Function(sndr As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) sslPolicyErrors = Net.Security.SslPolicyErrors.None
+
+            If _isGUI Then
+                '1. вызываем GUI
+                If Not createdNew Then Throw New Exception("ВНИМАНИЕ! Уже запущена другая копия утилиты.")
+                ' Tooltips stay visible for 30000 ms, which is 30 seconds.
+                ToolTipService.ShowDurationProperty.OverrideMetadata(GetType(UIElement), New FrameworkPropertyMetadata(30000))
+                ' ShowDialog blocks until the window closes. Exit Try then goes straight to
+                ' Shutdown and skips the unattended steps.
+                Dim mainWindow As New MainWindow : mainWindow.ShowDialog() : Exit Try
+            End If
+
+            '2. проверяем настройки связи и выходим из процесса при некорректных
+            If Not NetSettingsDetect() Then Throw New OperationCanceledException($"ВНИМАНИЕ! Указан недопустимый адрес прокси-сервера: {_Settings.ProxyServer}.")
+
+            Dim checkConfig As String = IsConfigValid(False)
+            If Not String.IsNullOrWhiteSpace(checkConfig) Then
+                Throw New OperationCanceledException($"ВНИМАНИЕ! Нерабочая конфигурация в Config.ini. {checkConfig}")
+            End If
+
+            '3. уже запущена другая копия утилиты: отправка отчётов и выход
+            If Not createdNew Then
+                AddToLog("ВНИМАНИЕ! Уже запущена другая копия утилиты.", True, True, True)
+                Try : AddToLog($"Часовой пояс: {TimeZoneInfo.Local.DisplayName}.", True, True, True) : Catch ex As Exception : End Try
+                _Settings.URL = _Settings.URL.Trim
+                ' The comparison ignores case, but it must match exactly. A trailing slash or a
+                ' path counts as a non-standard server.
+                If _Settings.URL.ToUpper <> "HTTP://SOLRATRA.RU" AndAlso _Settings.URL.ToUpper <> "HTTPS://SOLRATRA.RU" Then
+                    AddToLog($"ВНИМАНИЕ! Указан нестандартный сервер обновлений: {_Settings.URL}.", True, True, True)
+                End If
+                AddToLog($"Версия утилиты BranoMex для Windows: {My.Application.Info.Version.Major}.{My.Application.Info.Version.Minor}.{My.Application.Info.Version.Build}.", True, True, True)
+                'сразу отправляем лог Кодекс-Серверу
+                ToDoKSLog()
+                'отправляем отчёт на веб-сервер
+                If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
+                    Dim ReportUser As String = "", ReportPassword As String = "", SelectedKSId As String = "", SelectedKSOption As String = "", SelectedULOption As String = ""
+                    ' If credentials cannot be read, the error is logged and HealthControl still
+                    ' runs with empty values.
+                    Try : GetReportAuth(ReportUser, ReportPassword, SelectedKSId, SelectedKSOption, SelectedULOption) : Catch ex As Exception : AddToLog(ex.Message, True, True, True) : End Try
+                    HealthControl(ReportUser, ReportPassword, 0, SelectedKSId, SelectedKSOption, SelectedULOption)
+                End If
+
+                Throw New OperationCanceledException("")
+            End If
+
+            '4. запуск обновления
+            Await StartProcess(0, Nothing)
+        Catch ex As Exception
+            If ex.Message <> "" Then AddToLog(ex.Message, True, True, True)
+            If _isGUI Then
+                Try : MsgBox(ex.Message, vbExclamation) : Catch : End Try
+            End If
+            AddToLog("Процесс прерван.", True, True, True)
+        End Try
+
+        ' Every path reaches this line, including after the awaited update, because nothing
+        ' returns earlier except the log-folder failure.
+        Shutdown()
+    End Sub
+
+End Class
