@@ -53,7 +53,7 @@ Class Application
                 Catch
                 End Try
             End If
-            Using Log As New Diagnostics.EventLog("Application")
+            Using Log As New System.Diagnostics.EventLog("Application")
                 Log.Source = "Application"
                 Log.WriteEntry($"BranoMex error: {ex.Message}", EventLogEntryType.Error)
             End Using
@@ -78,35 +78,7 @@ Class Application
                 My.Settings.Upgrade() : My.Settings.UpgradeRequired = False : My.Settings.Save()
             End If
 
-            _pathAppConfig = Path.Combine(_appDirectory, "Config.ini")
-            ' Config.ini is created empty when missing, before the defaults below are written to
-            ' it.
-            If Not File.Exists(_pathAppConfig) Then File.Create(_pathAppConfig).Dispose()
-            IniAdd(_pathAppConfig, "proxyMode", "auto", "Настройки подключения: proxyMode = auto (использовать системные настройки) | proxyMode = manual (использовать прокси-сервер указанный в поле proxyServer).")
-            IniAdd(_pathAppConfig, "proxyServer", "", "Адрес прокси-сервера: proxyServer = <host:port> (используется, только если proxyMode = manual).")
-            IniAdd(_pathAppConfig, "proxyUser", "", "Пользователь прокси-сервера.")
-            IniAdd(_pathAppConfig, "proxyPassword", "", "Пароль к прокси-серверу.")
-            IniAdd(_pathAppConfig, "URL", "https://solratra.ru", "Сервер обновлений.")
-            IniAdd(_pathAppConfig, "pathToPK", "", "Путь к программному комплексу Кодекс/Техэксперт.")
-            IniAdd(_pathAppConfig, "pathToBase", "", "Путь к базам данных (папка Base).")
-            IniAdd(_pathAppConfig, "pathToOperup", "", "Путь к томам оперативных обновлений *.ud6 (папка Operup).")
-            IniAdd(_pathAppConfig, "regNumber", "", "Регистрационный номер обновляемого комплекта.")
-            IniAdd(_pathAppConfig, "kServerURL", "", "Веб-адрес обновляемого Кодекс-Сервера.")
-            IniAdd(_pathAppConfig, "updateMode", "direct", "Режим обновления БД: updateMode = temp (обновление через временную папку) | updateMode = direct (обновление напрямую в папку Base).")
-            IniAdd(_pathAppConfig, "pathToTemp", "", "Путь к временной папке.")
-            IniAdd(_pathAppConfig, "ignoreAnnualUpd", "No", "Игнорировать скачивание и проверку томов обновляемых раз в год (Yes | No).")
-            IniAdd(_pathAppConfig, "cleanBaseFolder", "Yes", "Удалять лишние файлы в папке Base (Yes | No).")
-            IniAdd(_pathAppConfig, "stopAllServers", "No", "Переводить в режим тех. обслуживания все запущенные Кодекс-Серверы (Yes | No).")
-
-            ' проверяем в каталоге приложения наличие файла srvdata
-            _pathSrvData = Path.Combine(_appDirectory, "srvdata")
-            If Not File.Exists(_pathSrvData) Then File.Create(_pathSrvData).Dispose()
-            IniAdd(_pathSrvData, "startHours", CStr(20), "")
-            IniAdd(_pathSrvData, "startMinutes", CStr(0), "")
-            IniAdd(_pathSrvData, "useDate", CStr(Date.Now.Date), "")
-            IniAdd(_pathSrvData, "useCount", CStr(0), "")
-            IniAdd(_pathSrvData, "siDate", "", "")
-            IniAdd(_pathSrvData, "siCount", CStr(0), "")
+            ConfigDefaults()
 
             ' The configuration is read only after the defaults are in place.
             ConfigRead()
@@ -126,7 +98,7 @@ Class Application
                 AddToLog($"Внимание! Во время настройки протокола безопасности возникла ошибка. {ex.Message}", True, True, True)
             End Try
             ' A certificate is accepted only when it has no policy errors.
-            ServicePointManager.ServerCertificateValidationCallback = Function(sndr As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) sslPolicyErrors = Net.Security.SslPolicyErrors.None
+            ServicePointManager.ServerCertificateValidationCallback = Function(sndr As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) sslPolicyErrors = Net.Security.SslPolicyErrors.None
 
             If _isGUI Then
                 '1. вызываем GUI

@@ -9,7 +9,7 @@ Partial Module Cross_platform
     ''' Пароль для управления Кодекс-Сервера.
     ''' </summary>
     Friend _KServerPass As String
-    Friend _ruCulture As Globalization.CultureInfo
+    Friend _ruCulture As New Globalization.CultureInfo("ru-RU")
 
 #End Region
 
@@ -147,13 +147,13 @@ Partial Module Cross_platform
                 ' The For Each variable is new on each pass, so each lambda gets its own port.
                 tsk.Add(Task.Factory.StartNew(Sub()
                                                   Dim KServerUrl As String = "http://127.0.0.1:" & port.Local.Port
-                                                  KServerCheckAndStop(KServerUrl)
+                                                  KServerCheckAndStart(KServerUrl)
                                               End Sub))
             Next
         End If
 
-        ' The start task and the stop tasks run at the same time. WaitAll rethrows any task's
-        ' exception, including cancellation from the wait loops, wrapped in an AggregateException.
+        ' The start tasks run at the same time. WaitAll rethrows any task's exception, including
+        ' cancellation from the wait loops, wrapped in an AggregateException.
         Task.WaitAll(tsk.ToArray)
 
     End Sub

@@ -31,16 +31,7 @@ Partial Public Class MainWindow
                 Await DialogManager.ShowMessageAsync(Me, "", "Должен быть указан не сервер обновлений solratra.ru, а веб-адрес обновляемого Кодекс-Сервера.")
                 Exit Sub
             Else
-                ' Cleared on every click so a password read on an earlier click is not reused
-                ' after monitor.ini is removed or emptied.
-                _KServerPass = ""
-                If String.IsNullOrWhiteSpace(_Settings.PathToPK) = False Then
-                    If System.IO.File.Exists(Path.Combine(_Settings.PathToPK, "monitor.ini")) Then
-                        _KServerPass = Cross_platform.GetIniValue(Path.Combine(_Settings.PathToPK, "monitor.ini"), "password")
-                    End If
-                End If
-                ' Used when no path is set, monitor.ini is absent or its password value is blank.
-                If String.IsNullOrWhiteSpace(_KServerPass) = True Then _KServerPass = "kodeks"
+                SetKServerPass()
 
                 Dim tmp = KServerAuth(_Settings.KServerURL)
                 ' Any result other than "-1" (sign-in refused) or "err" (no answer) counts as a

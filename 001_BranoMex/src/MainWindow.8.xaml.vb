@@ -25,26 +25,12 @@ Public Class SysInfoUploadResult
     Property name As String
     Property info As String
 End Class
+Partial Module Cross_platform
 ''' <summary>
 ''' Tallies network failures by kind. Each counter is a Byte, so it holds 0 to 255.
 ''' </summary>
-Public Class ConnectControl
-    Property NullData As Byte
-    Property NotFound As Byte
-    Property ConnectionReset As Byte
-    Property ConnectFailure As Byte
-    Property ConnectionClosed As Byte
-    Property KeepAliveFailure As Byte
-    Property ReceiveFailure As Byte
-    Property RequestCanceled As Byte
-    Property SendFailure As Byte
-    Property Timeout As Byte
-    Property GatewayTimeout As Byte
-    Property ServiceUnavailable As Byte
-    Property NullTrySequentially As Byte
-    Property DisconnectTotal As Byte
+Partial Friend Class ConnectControl
     Property BytesAllTry As Long
-    Property Msg As String
     ''' <summary>
     ''' Only the twelve reason names listed here are counted, and a name that matches none is
     ''' ignored. DisconnectTotal, NullTrySequentially, BytesAllTry and Msg are never changed by this
@@ -159,3 +145,4 @@ Public Class ConnectControl
         Return outSTR
     End Function
 End Class
+End Module
