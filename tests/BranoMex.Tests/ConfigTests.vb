@@ -6,8 +6,8 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub DefaultsAreWrittenAndTheFirstMissingSettingIsNamed()
-        Dim folder = TestFolder.Create()
-        _appDirectory = folder
+        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(_appDirectory)
         ConfigDefaults()
         ConfigRead()
 
