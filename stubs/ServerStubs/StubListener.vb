@@ -18,11 +18,12 @@ Public Class ReceivedRequest
     Public Function Parts() As Dictionary(Of String, Byte())
         Dim result As New Dictionary(Of String, Byte())
         Dim contentType As String = Headers("Content-Type")
-        Dim boundary As Byte() = Encoding.UTF8.GetBytes("--" & contentType.Substring(contentType.IndexOf("boundary=") + 9))
-        ' The client writes its lines with Environment.NewLine: CRLF on Windows, LF under Mono.
-        Dim start As Integer = IndexOf(Body, boundary, 0)
+        ' A delimiter is the boundary at the start of a line. The client writes its lines with
+        ' Environment.NewLine: CRLF on Windows, LF under Mono.
+        Dim boundary As Byte() = Encoding.UTF8.GetBytes(vbLf & "--" & contentType.Substring(contentType.IndexOf("boundary=") + 9))
+        Dim start As Integer = IndexOf(Body, boundary.Skip(1).ToArray, 0)
         While start >= 0
-            Dim headerStart As Integer = start + boundary.Length
+            Dim headerStart As Integer = start + boundary.Length - If(start = 0, 1, 0)
             Dim nextBoundary As Integer = IndexOf(Body, boundary, headerStart)
             If nextBoundary < 0 Then Exit While
             Dim crlf As Integer = IndexOf(Body, Encoding.ASCII.GetBytes(vbCrLf & vbCrLf), headerStart)
@@ -33,7 +34,7 @@ Public Class ReceivedRequest
             Dim header As String = Encoding.UTF8.GetString(Body, headerStart, headerEnd - headerStart)
             Dim name As String = Text.RegularExpressions.Regex.Match(header, "name='?([^;'\r\n]+)").Groups(1).Value
             ' The line break before the next boundary is not part of the data.
-            Dim dataEnd As Integer = nextBoundary - If(Body(nextBoundary - 2) = 13, 2, 1)
+            Dim dataEnd As Integer = nextBoundary - If(Body(nextBoundary - 1) = 13, 1, 0)
             result(name) = Body.Skip(dataStart).Take(Math.Max(0, dataEnd - dataStart)).ToArray
             start = nextBoundary
         End While

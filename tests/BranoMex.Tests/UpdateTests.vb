@@ -33,4 +33,101 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TempModeDownloadsIntoTheTempFolderThenMovesToBase()
+        Using env As New TestEnv
+            ServerSet(env)
+            Dim temp = Path.Combine(env.Folder, "temp")
+            Directory.CreateDirectory(temp)
+            File.WriteAllText(Path.Combine(temp, "old.tmp"), "not of the set")
+            TestEnv.Volume(env.Base, "A.DB", 500, 120000)
+            SetIniValue(_pathAppConfig, "updateMode", "temp")
+            SetIniValue(_pathAppConfig, "pathToTemp", temp)
+
+            env.RunUnattended()
+
+            Assert.Equal({"A.DB", "B.DB", "C.DB"}, env.FilesIn(env.Base))
+            Assert.Empty(env.FilesIn(temp))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(env.Volumes, "A.DB")), File.ReadAllBytes(Path.Combine(env.Base, "A.DB")))
+            Assert.Contains("C.DB > перемещён.", env.Log())
+            Assert.Contains("Результат: Обновление завершено успешно.", env.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APartialVolumeIsResumedWithARangeRequest()
+        Using env As New TestEnv
+            ServerSet(env)
+            Dim full = File.ReadAllBytes(Path.Combine(env.Volumes, "C.DB"))
+            File.WriteAllBytes(Path.Combine(env.Base, "C.DB"), full.Take(40000).ToArray)
+
+            env.RunUnattended()
+
+            Dim requests = env.Server.Received().Where(Function(r) r.Path.EndsWith("/db/C.DB")).ToList
+            Assert.Equal("bytes=40000-", Assert.Single(requests).Headers("Range"))
+            Assert.Equal(full, File.ReadAllBytes(Path.Combine(env.Base, "C.DB")))
+            Assert.Contains("C.DB > загружен новый (докачано", env.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFileServerThatIsUnavailableIsChangedForAnother()
+        Using env As New TestEnv
+            ServerSet(env)
+            env.Server.FailingFileServers.Add("fs1")
+
+            env.RunUnattended()
+
+            Assert.Equal({"A.DB", "B.DB", "C.DB"}, env.FilesIn(env.Base))
+            Assert.Contains("пробуем подключиться к другому", env.Log())
+            Assert.All(env.Server.Received().Where(Function(r) r.Path.Contains("/db/") AndAlso r.Headers("Range") Is Nothing).Skip(1),
+                       Sub(r) Assert.StartsWith("/fs2/", r.Path))
+            Assert.Contains("Результат: Обновление завершено успешно.", env.Log())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARefusalOrADayAnswerLeavesBaseUntouched()
+        Using env As New TestEnv
+            ServerSet(env)
+            TestEnv.Volume(env.Base, "A.DB", 500, 120000)
+            Dim before = File.ReadAllBytes(Path.Combine(env.Base, "A.DB"))
+            env.Server.RefusalText = "Обновление для вашего комплекта пока не готово."
+
+            env.RunUnattended()
+
+            Assert.Contains("Обновление для вашего комплекта пока не готово.", env.Log())
+            env.Server.RefusalText = Nothing
+            env.Server.AvailableFromDay = "25"
+
+            env.RunUnattended()
+
+            Assert.Contains("Результат: Получение обновлений в автоматическом режиме будет доступно с 25 числа.", env.Log())
+            Assert.Equal({"A.DB"}, env.FilesIn(env.Base))
+            Assert.Equal(before, File.ReadAllBytes(Path.Combine(env.Base, "A.DB")))
+            Assert.Empty(env.Server.Received("/Client/Balancer"))
+            Assert.Equal({3}, env.KServer.History)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheIntegrityCheckWarnsOfADamagedVolumeOnly()
+        Using env As New TestEnv
+            ServerSet(env)
+            For Each name In {"A.DB", "B.DB", "C.DB"}
+                File.Copy(Path.Combine(env.Volumes, name), Path.Combine(env.Base, name))
+            Next
+            Dim damaged = File.ReadAllBytes(Path.Combine(env.Base, "B.DB"))
+            damaged(5000) = CByte(damaged(5000) Xor &HFF)
+            File.WriteAllBytes(Path.Combine(env.Base, "B.DB"), damaged)
+
+            env.RunUnattended(2)
+
+            Assert.Contains("A.DB > соответствует эталону.", env.Log())
+            Assert.Contains("B.DB > содержимое не соответствует эталону!", env.Log())
+            Assert.Contains("C.DB > соответствует эталону.", env.Log())
+            Assert.Contains("Результат: В ходе проверки возникли предупреждения, см. подробности!", env.Log())
+        End Using
+    End Sub
+
 End Class
