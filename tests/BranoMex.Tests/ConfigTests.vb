@@ -26,4 +26,53 @@ Public Class ConfigTests
         Assert.Equal("12345", _Settings.RegNumber)
     End Sub
 
+    <Fact>
+    Public Sub WhatTheWindowChangesIsStoredWhereTheUnattendedStartReadsIt()
+        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(_appDirectory)
+        ConfigDefaults()
+        ConfigRead()
+        AddHandler _Settings.PropertyChanged, Sub() ConfigWrite()
+
+        _Settings.IsTemp = True
+        _Settings.StopAllServers = True
+        _Settings.StartHours = 6
+        ConfigRead()
+
+        Assert.Equal("temp", GetIniValue(_pathAppConfig, "updateMode"))
+        Assert.True(_Settings.IsTemp AndAlso _Settings.StopAllServers)
+        Assert.Equal("6", GetIniValue(_pathSrvData, "startHours"))
+        Assert.Equal(6, _Settings.StartHours)
+    End Sub
+
+    <Fact>
+    Public Sub ExpertModeFindsTheNumberAndTheKServerOfThePK()
+        Dim pk = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(pk)
+        Assert.Equal("", GetKServerURL(pk))
+        File.WriteAllText(Path.Combine(pk, "monitor.ini"), "[server]" & vbCrLf & "port=8090" & vbCrLf)
+
+        Assert.Equal("http://127.0.0.1:8090", GetKServerURL(pk))
+        Assert.Equal("012345", GetRegNumber("kodeks_012345.reg"))
+        Assert.Equal("", GetRegNumber("licence.reg"))
+    End Sub
+
+    <Fact>
+    Public Sub UnattendedStartsPastTheDailyLimitAreStopped()
+        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(_appDirectory)
+        ConfigDefaults()
+        _isGUI = False
+
+        For i = 1 To 20
+            LoopProtection()
+        Next
+        Assert.Throws(Of OperationCanceledException)(Sub() LoopProtection())
+
+        ' A new day counts from the start.
+        SetIniValue(_pathSrvData, "useDate", CStr(Date.Now.Date.AddDays(-1)))
+        LoopProtection()
+        Assert.Equal("1", GetIniValue(_pathSrvData, "useCount"))
+    End Sub
+
 End Class
