@@ -878,24 +878,28 @@ Partial Module Cross_platform
     ''' Папка ПК и рег. номер из записей удаления программ в реестре, если номер ещё не сохранён.
     ''' </summary>
     Friend Sub SearchInRegedit()
-        For Each uninstallKey In {"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "SOFTWARE\WOW6432Node\Microsoft\Windows\CurrentVersion\Uninstall"}
-            Using root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(uninstallKey)
-                If root Is Nothing Then Continue For
-                For Each name In root.GetSubKeyNames
-                    Using entry = root.OpenSubKey(name)
-                        Dim displayName As String = CStr(entry?.GetValue("DisplayName", ""))
-                        Dim location As String = CStr(entry?.GetValue("InstallLocation", ""))
-                        If Not (displayName.Contains("Кодекс") OrElse displayName.Contains("Техэксперт")) OrElse
-                           String.IsNullOrWhiteSpace(location) OrElse Not Directory.Exists(location) Then Continue For
-                        Dim regFiles As String() = Directory.GetFiles(location, "*.reg", SearchOption.TopDirectoryOnly)
-                        If regFiles.Length = 0 Then Continue For
-                        _Settings.PathToPK = location.TrimEnd("\"c)
-                        _Settings.RegNumber = GetRegNumber(regFiles(0))
-                        Return
-                    End Using
-                Next
-            End Using
-        Next
+        Try
+            For Each uninstallKey In {"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "SOFTWARE\WOW6432Node\Microsoft\Windows\CurrentVersion\Uninstall"}
+                Using root = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(uninstallKey)
+                    If root Is Nothing Then Continue For
+                    For Each name In root.GetSubKeyNames
+                        Using entry = root.OpenSubKey(name)
+                            Dim displayName As String = CStr(entry?.GetValue("DisplayName", ""))
+                            Dim location As String = CStr(entry?.GetValue("InstallLocation", ""))
+                            If Not (displayName.Contains("Кодекс") OrElse displayName.Contains("Техэксперт")) OrElse
+                               String.IsNullOrWhiteSpace(location) OrElse Not Directory.Exists(location) Then Continue For
+                            Dim regFiles As String() = Directory.GetFiles(location, "*.reg", SearchOption.TopDirectoryOnly)
+                            If regFiles.Length = 0 Then Continue For
+                            _Settings.PathToPK = location.TrimEnd("\"c)
+                            _Settings.RegNumber = GetRegNumber(regFiles(0))
+                            Return
+                        End Using
+                    Next
+                End Using
+            Next
+        Catch ex As Exception
+            AddToLog($"Внимание! Не удалось найти программный комплекс в реестре. {ex.Message}", True, False, False)
+        End Try
     End Sub
 #End Region
 

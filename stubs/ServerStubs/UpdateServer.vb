@@ -134,7 +134,7 @@ Public Class UpdateServer
             Return
         End If
         Dim user As String = "u" & request.Query("client")
-        Dim password As String
+        Dim password As String = Nothing
         SyncLock _sessions
             If Not _sessions.TryGetValue(user, password) Then
                 password = Guid.NewGuid.ToString("N")

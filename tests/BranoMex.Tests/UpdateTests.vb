@@ -130,4 +130,21 @@ Public Class UpdateTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnnualVolumesAreSkippedWhenSoConfigured()
+        Using env As New TestEnv
+            ServerSet(env)
+            TestEnv.Volume(env.Volumes, "Y.DB", 500, 30000)   ' annual: the oldest number of the set
+            TestEnv.Volume(env.Base, "Y.DB", 400, 20000)
+            SetIniValue(_pathAppConfig, "ignoreAnnualUpd", "Yes")
+
+            env.RunUnattended()
+
+            Assert.Contains("Y.DB > пропущен.", env.Log())
+            Assert.Empty(env.Server.Received().Where(Function(r) r.Path.EndsWith("/db/Y.DB")))
+            Assert.Equal("400", GetUpdateNumber(Path.Combine(env.Base, "Y.DB")))
+            Assert.Equal({"A.DB", "B.DB", "C.DB", "Y.DB"}, env.FilesIn(env.Base))
+        End Using
+    End Sub
+
 End Class
