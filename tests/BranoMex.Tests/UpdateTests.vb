@@ -18,6 +18,14 @@ Public Class UpdateTests
             TestEnv.Volume(env.Base, "B.DB", 528, 70000)      ' current
             TestEnv.Volume(env.Base, "Z.DB", 400, 1000)       ' a volume of no set
             File.WriteAllText(Path.Combine(env.Base, "notes.txt"), "no volume")
+            Dim pk = Path.Combine(env.Folder, "PK")
+            Dim operup = Path.Combine(pk, "Operup")
+            Directory.CreateDirectory(operup)
+            File.WriteAllText(Path.Combine(operup, "0001.ud6"), "operative update")
+            SetIniValue(_pathAppConfig, "pathToPK", pk)
+            SetIniValue(_pathAppConfig, "pathToOperup", operup)
+            env.Server.RegTaskFileName = "654321.reg"
+            env.Server.RegTaskContent = Text.Encoding.UTF8.GetBytes("new registration")
 
             env.RunUnattended()
 
@@ -27,6 +35,9 @@ Public Class UpdateTests
             Next
             Assert.Empty(env.Server.Received().Where(Function(r) r.Path.EndsWith("/db/B.DB")))
             Assert.Equal({3, 2, 0, 1, 3}, env.KServer.History)
+            Assert.Empty(Directory.GetFiles(operup))
+            Assert.Equal("new registration", File.ReadAllText(Path.Combine(pk, "654321.reg")))
+            Assert.Single(env.Server.Received("/Client/CloseToDo"))
             Assert.Contains("Результат: Обновление завершено успешно.", env.Log())
             Dim final = env.Server.Received("/Client/Notification").Last.Form()
             Assert.Equal({"1", "True"}, {final("code"), final("final")})
