@@ -781,16 +781,25 @@ Partial Module Cross_platform
     End Sub
 
     ''' <summary>
+    ''' Сегодняшнее значение счётчика srvdata (dateKey - день счёта, countKey - счёт); 0 в новый день.
+    ''' </summary>
+    Private Function CountToday(dateKey As String, countKey As String) As Integer
+        If GetIniValue(_pathSrvData, dateKey) <> CStr(Date.Now.Date) Then Return 0
+        Return CInt(Val(GetIniValue(_pathSrvData, countKey)))
+    End Function
+
+    Private Sub SetCountToday(dateKey As String, countKey As String, count As Integer)
+        SetIniValue(_pathSrvData, dateKey, CStr(Date.Now.Date))
+        SetIniValue(_pathSrvData, countKey, CStr(count))
+    End Sub
+
+    ''' <summary>
     ''' Считает сегодняшние запуски без окна (useDate/useCount в srvdata) и прерывает запуск сверх дневного предела.
     ''' </summary>
     Friend Sub LoopProtection()
         If _isGUI Then Return
-        Dim today As String = CStr(Date.Now.Date)
-        Dim count As Integer = 0
-        If GetIniValue(_pathSrvData, "useDate") = today Then count = CInt(Val(GetIniValue(_pathSrvData, "useCount")))
-        count += 1
-        SetIniValue(_pathSrvData, "useDate", today)
-        SetIniValue(_pathSrvData, "useCount", CStr(count))
+        Dim count As Integer = CountToday("useDate", "useCount") + 1
+        SetCountToday("useDate", "useCount", count)
         If count > MaxStartsPerDay Then
             Throw New OperationCanceledException($"ВНИМАНИЕ! Утилита запускается сегодня уже {count}-й раз, допускается не более {MaxStartsPerDay}. Проверьте настройки планировщика.")
         End If
@@ -1288,15 +1297,12 @@ Partial Module Cross_platform
     ''' </summary>
     Friend Function HealthControl(asru As String, asrp As String, code As Byte, orsh As String, orsu As String, orsp As String) As String
         Try
-            Dim today As String = CStr(Date.Now.Date)
-            Dim count As Integer = 0
-            If GetIniValue(_pathSrvData, "siDate") = today Then count = CInt(Val(GetIniValue(_pathSrvData, "siCount")))
+            Dim count As Integer = CountToday("siDate", "siCount")
             If count >= MaxReportsPerDay Then
                 AddToLog("Отчёт о состоянии системы сегодня уже отправлялся.", True, True, True)
                 Return ""
             End If
-            SetIniValue(_pathSrvData, "siDate", today)
-            SetIniValue(_pathSrvData, "siCount", CStr(count + 1))
+            SetCountToday("siDate", "siCount", count + 1)
 
             If String.IsNullOrEmpty(_KServerPass) Then SetKServerPass()
             KServerAuth(_Settings.KServerURL)

@@ -6,8 +6,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub DefaultsAreWrittenAndTheFirstMissingSettingIsNamed()
-        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(_appDirectory)
+        _appDirectory = TestEnv.NewFolder()
         ConfigDefaults()
         ConfigRead()
 
@@ -28,8 +27,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub WhatTheWindowChangesIsStoredWhereTheUnattendedStartReadsIt()
-        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(_appDirectory)
+        _appDirectory = TestEnv.NewFolder()
         ConfigDefaults()
         ConfigRead()
         AddHandler _Settings.PropertyChanged, Sub() ConfigWrite()
@@ -47,8 +45,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub ExpertModeFindsTheNumberAndTheKServerOfThePK()
-        Dim pk = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(pk)
+        Dim pk = TestEnv.NewFolder()
         Assert.Equal("", GetKServerURL(pk))
         File.WriteAllText(Path.Combine(pk, "monitor.ini"), "[server]" & vbCrLf & "port=8090" & vbCrLf)
 
@@ -59,8 +56,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub UnattendedStartsPastTheDailyLimitAreStopped()
-        _appDirectory = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(_appDirectory)
+        _appDirectory = TestEnv.NewFolder()
         ConfigDefaults()
         _isGUI = False
 

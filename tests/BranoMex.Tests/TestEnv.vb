@@ -12,7 +12,7 @@ Imports ServerStubs
 Friend Class TestEnv
     Implements IDisposable
 
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+    Public ReadOnly Folder As String = NewFolder()
     Public ReadOnly Base As String = Path.Combine(Folder, "Base")
     Public ReadOnly Volumes As String = Path.Combine(Folder, "server")
     Public ReadOnly Server As UpdateServer
@@ -34,6 +34,12 @@ Friend Class TestEnv
         SetIniValue(_pathAppConfig, "kServerURL", KServer.Url)
         ConfigRead()
     End Sub
+
+    Public Shared Function NewFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "BranoMexTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
 
     Public Shared Function FreePort() As Integer
         Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
