@@ -697,6 +697,9 @@ Partial Module Cross_platform
     Friend Sub IniAdd(iniFile As String, key As String, value As String, comment As String)
         If IniFindLine(File.ReadAllLines(iniFile), key) >= 0 Then Return
         Dim lines As New List(Of String)
+        ' A last line without a line break (as Notepad saves it) is ended first.
+        Dim text As String = File.ReadAllText(iniFile)
+        If text.Length > 0 AndAlso Not text.EndsWith(vbLf) Then lines.Add("")
         If Not String.IsNullOrWhiteSpace(comment) Then lines.Add("; " & comment)
         lines.Add($"{key} = {value}")
         File.AppendAllLines(iniFile, lines, System.Text.Encoding.UTF8)

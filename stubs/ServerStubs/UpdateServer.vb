@@ -30,6 +30,8 @@ Public Class UpdateServer
 
     Private ReadOnly _sessions As New Dictionary(Of String, String) ' user -> password
     Private _nextTaskId As Integer = 1
+    ' The id of each open task, 0 until the task is first handed out; it stays until the task is closed.
+    Private _ksLogTaskId, _regTaskId As Integer
 
     Public Sub New(port As Integer, volumesFolder As String)
         MyBase.New(port)
@@ -62,13 +64,15 @@ Public Class UpdateServer
             Case "/api/Values" : Values(response)
             Case "/Client/Balancer" : Balancer(request, response)
             Case "/Client/CheckToDoKSLog"
-                Send(response, If(KsLogTaskFrom Is Nothing, "", Newtonsoft.Json.JsonConvert.SerializeObject(New With {.Id = TaskId(), .P1 = KsLogTaskFrom})))
+                Send(response, If(KsLogTaskFrom Is Nothing, "", Newtonsoft.Json.JsonConvert.SerializeObject(New With {.Id = TaskId(_ksLogTaskId), .P1 = KsLogTaskFrom})))
             Case "/Client/CheckToDoUpdReg"
-                Send(response, If(RegTaskFileName Is Nothing, "", Newtonsoft.Json.JsonConvert.SerializeObject(New With {.Id = TaskId(), .P1 = RegTaskFileName})))
+                Send(response, If(RegTaskFileName Is Nothing, "", Newtonsoft.Json.JsonConvert.SerializeObject(New With {.Id = TaskId(_regTaskId), .P1 = RegTaskFileName})))
             Case "/Client/UpdRegFile" : Send(response, RegTaskContent)
             Case "/Client/CloseToDo", "/Client/FailToDo"
-                KsLogTaskFrom = Nothing
-                RegTaskFileName = Nothing
+                ' Only the task whose id is given (query for CloseToDo, form for FailToDo) is closed.
+                Dim id As Integer = CInt(Val(If(request.Query("id"), request.Form()("id"))))
+                If id = _ksLogTaskId Then KsLogTaskFrom = Nothing : _ksLogTaskId = 0
+                If id = _regTaskId Then RegTaskFileName = Nothing : _regTaskId = 0
                 Send(response, "ok")
             Case "/Client/ReportAuth"
                 ReportHeaders(response)
@@ -87,9 +91,12 @@ Public Class UpdateServer
         End Select
     End Sub
 
-    Private Function TaskId() As Integer
-        _nextTaskId += 1
-        Return _nextTaskId
+    Private Function TaskId(ByRef id As Integer) As Integer
+        If id = 0 Then
+            _nextTaskId += 1
+            id = _nextTaskId
+        End If
+        Return id
     End Function
 
     Private Sub ReportHeaders(response As HttpListenerResponse)
@@ -109,6 +116,7 @@ Public Class UpdateServer
         End If
         Dim toms = Volumes()
         response.AddHeader("did", DistributorId)
+        ReportHeaders(response)
         If AvailableFromDay IsNot Nothing Then
             response.AddHeader("day", AvailableFromDay)
             Send(response, "")
@@ -120,7 +128,6 @@ Public Class UpdateServer
             response.AddHeader("annN", CStr(numbers.Min))
             response.AddHeader("dateOfPrice", Date.Parse(toms.Max(Function(t) CStr(t("DM")))).ToString("dd.MM.yyyy"))
         End If
-        ReportHeaders(response)
         Send(response, Newtonsoft.Json.JsonConvert.SerializeObject(toms))
     End Sub
 

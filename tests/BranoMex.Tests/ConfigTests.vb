@@ -7,10 +7,12 @@ Public Class ConfigTests
     <Fact>
     Public Sub DefaultsAreWrittenAndTheFirstMissingSettingIsNamed()
         _appDirectory = TestEnv.NewFolder()
+        ' Saved as Notepad saves it: no line break after the last line.
+        File.WriteAllText(Path.Combine(_appDirectory, "Config.ini"), "URL = https://updates.test")
         ConfigDefaults()
         ConfigRead()
 
-        Assert.Equal("https://solratra.ru", _Settings.URL)
+        Assert.Equal("https://updates.test", _Settings.URL)
         Assert.True(_Settings.CleanBaseFolder)
         Assert.Equal(20, _Settings.StartHours)
         Assert.Contains("regNumber", IsConfigValid(False))

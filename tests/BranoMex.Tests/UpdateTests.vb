@@ -26,6 +26,9 @@ Public Class UpdateTests
             SetIniValue(_pathAppConfig, "pathToOperup", operup)
             env.Server.RegTaskFileName = "654321.reg"
             env.Server.RegTaskContent = Text.Encoding.UTF8.GetBytes("new registration")
+            Directory.CreateDirectory(Path.Combine(pk, "logs"))
+            File.WriteAllText(Path.Combine(pk, "logs", "kserver.log"), "log")
+            env.Server.KsLogTaskFrom = Date.Now.AddDays(-2).ToString("s")
 
             env.RunUnattended()
 
@@ -37,7 +40,7 @@ Public Class UpdateTests
             Assert.Equal({3, 2, 0, 1, 3}, env.KServer.History)
             Assert.Empty(Directory.GetFiles(operup))
             Assert.Equal("new registration", File.ReadAllText(Path.Combine(pk, "654321.reg")))
-            Assert.Single(env.Server.Received("/Client/CloseToDo"))
+            Assert.Equal(2, env.Server.Received("/Client/CloseToDo").Count)
             Assert.Contains("Результат: Обновление завершено успешно.", env.Log())
             Dim final = env.Server.Received("/Client/Notification").Last.Form()
             Assert.Equal({"1", "True"}, {final("code"), final("final")})
