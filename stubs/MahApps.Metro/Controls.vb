@@ -41,7 +41,7 @@ Namespace MahApps.Metro.Controls
         Inherits ItemsControl
     End Class
 
-    ''' <summary>A panel shown at one side of the window while IsOpen is True.</summary>
+    ''' <summary>A panel shown at one side of the window while IsOpen is True; its close button hides it.</summary>
     Public Class Flyout
         Inherits ContentControl
 
@@ -50,6 +50,15 @@ Namespace MahApps.Metro.Controls
 
         Public Sub New()
             Visibility = Visibility.Collapsed
+            Dim panel As New FrameworkElementFactory(GetType(DockPanel))
+            Dim closeButton As New FrameworkElementFactory(GetType(Button))
+            closeButton.SetValue(DockPanel.DockProperty, Dock.Top)
+            closeButton.SetValue(HorizontalAlignmentProperty, HorizontalAlignment.Right)
+            closeButton.SetValue(ContentProperty, "✕")
+            closeButton.AddHandler(Button.ClickEvent, New RoutedEventHandler(Sub() IsOpen = False))
+            panel.AppendChild(closeButton)
+            panel.AppendChild(New FrameworkElementFactory(GetType(ContentPresenter)))
+            Template = New ControlTemplate(GetType(Flyout)) With {.VisualTree = panel}
         End Sub
 
         Public Property IsOpen As Boolean
