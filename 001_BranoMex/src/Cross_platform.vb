@@ -695,10 +695,10 @@ Partial Module Cross_platform
     ''' Добавляет "key = value" с комментарием, только если ключа в файле ещё нет.
     ''' </summary>
     Friend Sub IniAdd(iniFile As String, key As String, value As String, comment As String)
-        If IniFindLine(File.ReadAllLines(iniFile), key) >= 0 Then Return
+        Dim text As String = File.ReadAllText(iniFile)
+        If IniFindLine(text.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.None), key) >= 0 Then Return
         Dim lines As New List(Of String)
         ' A last line without a line break (as Notepad saves it) is ended first.
-        Dim text As String = File.ReadAllText(iniFile)
         If text.Length > 0 AndAlso Not text.EndsWith(vbLf) Then lines.Add("")
         If Not String.IsNullOrWhiteSpace(comment) Then lines.Add("; " & comment)
         lines.Add($"{key} = {value}")
