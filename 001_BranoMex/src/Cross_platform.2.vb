@@ -120,6 +120,12 @@ Partial Module Cross_platform
 
         Next
 
+        ' A reference volume with no file in the folder is a warning as well.
+        For Each curTom As Tom In jsonResDeserialized.Where(Function(t) Not File.Exists(Path.Combine(_Settings.PathToBase, t.FN)))
+            AddToLog($"{curTom.FN} > отсутствует в папке с базами данных!", True, True, True)
+            _hasError = True
+        Next
+
         If _hasError Then
             _resultMsg = "Результат: В ходе проверки возникли предупреждения, см. подробности!"
         Else
@@ -327,7 +333,7 @@ Partial Module Cross_platform
         Try
 
             Using w As New Net.WebClient With {.Encoding = System.Text.Encoding.UTF8}
-                w.DownloadString(New Uri(CombineUri(url, "serverstatus?action=stop&pass=" & _KServerPass)))
+                w.DownloadString(New Uri(CombineUri(url, "serverstatus?action=stop&pass=" & Uri.EscapeDataString(_KServerPass))))
             End Using
         Catch ex As Exception
             Return "err"
@@ -343,7 +349,7 @@ Partial Module Cross_platform
         Try
 
             Using w As New Net.WebClient With {.Encoding = System.Text.Encoding.UTF8}
-                w.DownloadString(New Uri(CombineUri(url, "serverstatus?action=start&pass=" & _KServerPass)))
+                w.DownloadString(New Uri(CombineUri(url, "serverstatus?action=start&pass=" & Uri.EscapeDataString(_KServerPass))))
             End Using
         Catch ex As Exception
             Return "err"
@@ -481,12 +487,13 @@ Partial Module Cross_platform
             Return
         End Try
 
+        Dim copyPath As String = ""
         Try
             If String.IsNullOrWhiteSpace(_Settings.PathToPK) Then Throw New Exception("Не указан путь к ПК.")
             If Not Directory.Exists(Path.Combine(_Settings.PathToPK, "logs")) Then Throw New Exception("По указанному пути отсутствует папка logs.")
 
             ' A new GUID folder for each run keeps copies from separate runs apart.
-            Dim copyPath As String = Path.Combine(_appDirectory, "Temp", Guid.NewGuid.ToString)
+            copyPath = Path.Combine(_appDirectory, "Temp", Guid.NewGuid.ToString)
             Directory.CreateDirectory(copyPath)
             Dim tCount As Integer = 0
             ' CDate parses td.P1 using the current thread culture.
@@ -517,6 +524,12 @@ Partial Module Cross_platform
             End Using
         Catch ex As Exception
             AddToLog("Внимание! Не удалось выполнить задачу. " & ex.Message, True, True, True)
+            ' The copies of a run that failed before zipping are removed as well.
+            Try
+                If Directory.Exists(copyPath) Then Directory.Delete(copyPath, True)
+            Catch exDel As Exception
+                AddToLog("Внимание! Не удалось удалить временный каталог. " & exDel.Message, True, True, True)
+            End Try
             ' Any failure from here to the upload reports the task as failed and returns, so
             ' CloseToDo runs only after a successful upload.
             FailToDo_Try(CStr(td.Id), ex.Message)

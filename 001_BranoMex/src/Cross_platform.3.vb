@@ -319,9 +319,10 @@ Partial Module Cross_platform
                     bytesDownloaded = rsrc.Read(bufferIO, 0, bufferIO.Length)
 
                     ' An empty first read counts as an attempt that received nothing, so it raises
-                    ' NullTrySequentially in ReDownload.
+                    ' NullTrySequentially in ReDownload. The response is closed before the retry.
                     If bytesDownloaded <= 0 Then
                         DownloadStopped()
+                        response.Close()
                         ReDownload(0, "NullData", tom, destPath, isDB)
                         Return
                     End If

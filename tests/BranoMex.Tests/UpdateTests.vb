@@ -145,6 +145,21 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub TheIntegrityCheckWarnsOfAVolumeMissingFromBase()
+        Using env As New TestEnv
+            ServerSet(env)
+            For Each name In {"A.DB", "B.DB"}
+                File.Copy(Path.Combine(env.Volumes, name), Path.Combine(env.Base, name))
+            Next
+
+            env.RunUnattended(2)
+
+            Assert.Contains("C.DB > отсутствует в папке с базами данных!", env.Log())
+            Assert.Contains("Результат: В ходе проверки возникли предупреждения, см. подробности!", env.Log())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnnualVolumesAreSkippedWhenSoConfigured()
         Using env As New TestEnv
             ServerSet(env)

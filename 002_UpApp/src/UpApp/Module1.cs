@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 
 using Microsoft.VisualBasic;
@@ -54,8 +55,9 @@ namespace UpApp
 
                     AddToLog("Обновление выполнено.");
                     // Every original argument is passed on, including the tool name itself and
-                    // "start".
-                    Process.Start(appPath + "\\" + updAppName + ".exe", string.Join(" ", args.ToList()));
+                    // "start"; one with a space is quoted (its trailing backslashes doubled) so it
+                    // stays one argument.
+                    Process.Start(appPath + "\\" + updAppName + ".exe", string.Join(" ", args.Select(a => a.Contains(" ") ? "\"" + Regex.Replace(a, @"(\\+)$", "$1$1") + "\"" : a)));
                 }
             }
             catch (Exception ex)
