@@ -8,9 +8,6 @@ Imports System.Text
 Imports System.Threading
 Imports MahApps.Metro.Controls.Dialogs
 Imports Newtonsoft.Json
-Imports Appl = BranoMex.Cross_platform.Setting.Application
-Imports ObjectsQualifier = BranoMex.Cross_platform.Setting.IncludeExclude
-Imports PathQualifier = BranoMex.Cross_platform.Setting.IncludeExclude.PathQualifier
 
 Partial Module Cross_platform
 

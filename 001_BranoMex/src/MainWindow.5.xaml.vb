@@ -4,7 +4,6 @@ Imports BranoMex.Cross_platform
 Imports System.IO.Directory
 Imports System.Security.Cryptography
 Imports Ionic.Zip
-Imports Microsoft.Threading
 Imports MahApps.Metro.Controls.Dialogs
 Imports System.Windows
 Imports System.Windows.Media

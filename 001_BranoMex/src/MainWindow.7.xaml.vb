@@ -13,7 +13,6 @@ Imports System.Globalization
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Net.Http
-Imports Microsoft.Runtime.CompilerServices
 
 
 Partial Public Class MainWindow
