@@ -1,7 +1,7 @@
 namespace UpApp.My {
 
     /// <summary>
-    /// Gives this project the Visual Basic My.Application object that Module1 reads its folder from.
+    /// Gives this project the Visual Basic My.Application object that Program reads its folder from.
     /// </summary>
     [global::Microsoft.VisualBasic.HideModuleNameAttribute()]
     [global::System.CodeDom.Compiler.GeneratedCodeAttribute("MyTemplate", "10.0.0.0")]

@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -16,14 +15,13 @@ namespace UpApp
     /// Replaces the tool's files with those in the Temp folder next to this exe, then restarts the
     /// tool with the same arguments.
     /// </summary>
-    internal static class Module1
+    internal static class Program
     {
         private static string logFile;
         private static string updAppName;
         private static string errorMsg;
         private static bool _isGUI;
 
-        [MethodImpl(MethodImplOptions.NoOptimization | MethodImplOptions.NoInlining)]
         [STAThread]
         public static void Main(string[] args)
         {
@@ -50,8 +48,8 @@ namespace UpApp
 
                     // move files from unzipped update package to current Folder
 
-                    foreach (string file_path in Directory.GetFiles(appPath + "\\Temp"))
-                        MoveFileWithCheck(file_path, Path.Combine(appPath, Path.GetFileName(file_path)));
+                    foreach (string filePath in Directory.GetFiles(appPath + "\\Temp"))
+                        MoveFileWithCheck(filePath, Path.Combine(appPath, Path.GetFileName(filePath)));
 
                     AddToLog("Обновление выполнено.");
                     // Every original argument is passed on, including the tool name itself and
@@ -84,7 +82,6 @@ namespace UpApp
                 sw.WriteLine(str);
         }
 
-        [MethodImpl(MethodImplOptions.NoOptimization | MethodImplOptions.NoInlining)]
         private static void DeleteFileWithCheck(string path)
         {
             // attempt runs 0 through 50, giving 51 tries about 100 ms apart, roughly five seconds
@@ -92,12 +89,11 @@ namespace UpApp
             byte attempt = 0;
             do
             {
-                errorMsg = "";
                 errorMsg = DeleteFile(path);
                 if (string.IsNullOrWhiteSpace(errorMsg))
                     return;
                 Thread.Sleep(100);
-                attempt = (byte)(attempt + 1);
+                attempt++;
             }
             while (attempt <= 50);
 
@@ -132,19 +128,17 @@ namespace UpApp
             }
         }
 
-        [MethodImpl(MethodImplOptions.NoOptimization | MethodImplOptions.NoInlining)]
         private static void MoveFileWithCheck(string source, string dest)
         {
             // Same budget as deletion: 51 tries, 100 ms apart.
             byte attempt = 0;
             do
             {
-                errorMsg = "";
                 errorMsg = MoveFile(source, dest);
                 if (string.IsNullOrWhiteSpace(errorMsg))
                     return;
                 Thread.Sleep(100);
-                attempt = (byte)(attempt + 1);
+                attempt++;
             }
             while (attempt <= 50);
 
