@@ -32,28 +32,25 @@ Partial Public Class MainWindow
             Else
                 SetKServerPass()
 
-                Dim tmp = KServerAuth(_Settings.KServerURL)
                 ' Any result other than "-1" (sign-in refused) or "err" (no answer) counts as a
                 ' successful sign-in.
-                Select Case tmp
+                Select Case KServerAuth(_Settings.KServerURL)
                     Case "-1"
                         Await DialogManager.ShowMessageAsync(Me, "Упс о_О", "На Кодекс-Сервере не пройдена авторизация, проверьте пароль!")
                     Case "err"
                         Await DialogManager.ShowMessageAsync(Me, "Упс о_О", "Кодекс-Сервер недоступен! Либо его адрес указан неверно, либо его служба остановлена." & Environment.NewLine & Environment.NewLine &
                                                                     "Для того чтобы во время обновления Кодекс-Сервер автоматически переводился из режима обслуживания пользователей в режим тех. обслуживания (и обратно), его служба должна быть запущена.")
                     Case Else
-                        Dim tmp2 = KServerGetState(_Settings.KServerURL)
-
                         ' State codes as the messages read them: "0" maintenance, "1" switching to
                         ' serving users, "2" switching to maintenance, "3" serving users. Any
                         ' other value shows no message.
-                        Select Case tmp2
+                        Select Case KServerGetState(_Settings.KServerURL)
                             Case "0"
-                                Dim tmp0 = Await DialogManager.ShowMessageAsync(Me, "Соединение установлено", "Сервер находится в режиме тех. обслуживания." & Environment.NewLine & Environment.NewLine &
+                                Dim answer = Await DialogManager.ShowMessageAsync(Me, "Соединение установлено", "Сервер находится в режиме тех. обслуживания." & Environment.NewLine & Environment.NewLine &
                                                                               "Хотите перевести сервер в режим обслуживания пользователей (запустить)?",
                                                                               MessageDialogStyle.AffirmativeAndNegative,
                                                                               New MetroDialogSettings() With {.AffirmativeButtonText = "Да", .NegativeButtonText = "Нет", .AnimateShow = True, .ColorScheme = MetroDialogColorScheme.Theme})
-                                Select Case tmp0
+                                Select Case answer
                                     Case MessageDialogResult.Affirmative
                                         ' The result of this call is not checked and no message
                                         ' follows, so the user gets no confirmation of the switch.
@@ -67,11 +64,11 @@ Partial Public Class MainWindow
                             Case "2"
                                 Await DialogManager.ShowMessageAsync(Me, "Соединение установлено", "В данный момент сервер переводится в режим тех. обслуживания.")
                             Case "3"
-                                Dim tmp0 = Await DialogManager.ShowMessageAsync(Me, "Соединение установлено", "Сервер находится в режиме обслуживания пользователей (запущен)." & Environment.NewLine & Environment.NewLine &
+                                Dim answer = Await DialogManager.ShowMessageAsync(Me, "Соединение установлено", "Сервер находится в режиме обслуживания пользователей (запущен)." & Environment.NewLine & Environment.NewLine &
                                                                                  "Хотите перевести сервер в режим тех. обслуживания (приостановить)?",
                                                                                  MessageDialogStyle.AffirmativeAndNegative,
                                                                                  New MetroDialogSettings() With {.AffirmativeButtonText = "Да", .NegativeButtonText = "Нет", .AnimateShow = True, .ColorScheme = MetroDialogColorScheme.Theme})
-                                Select Case tmp0
+                                Select Case answer
                                     Case MessageDialogResult.Affirmative
                                         ' As with starting, the result is not checked and nothing
                                         ' is shown afterwards.

@@ -102,12 +102,12 @@ Partial Public Class MainWindow
 
             ' The blur dims this window while the modal picker is open and is removed once
             ' ShowDialog returns.
-            Dim bef = New BlurEffect()
-            bef.Radius = 5
+            Dim blur = New BlurEffect()
+            blur.Radius = 5
             Dim opaque = New SolidColorBrush(Colors.White)
             opaque.Opacity = 1
             Me.OpacityMask = opaque
-            Me.Effect = bef
+            Me.Effect = blur
             Dim UpdPk = New UpdPKWindow(collPackages, VerCurrentPkConfigured)
             UpdPk.Owner = Me
             UpdPk.WindowStartupLocation = WindowStartupLocation.CenterOwner
@@ -125,23 +125,23 @@ Partial Public Class MainWindow
             ' choice goes on without a prompt. Version compares missing parts as lower, so "6.4"
             ' is less than "6.4.0" and would be treated as a rollback.
             If VerCurrentPkConfigured = New Version(strVerPK) Then
-                Dim res1 = Await DialogManager.ShowMessageAsync(Me, "", "Переустановить текущую версию программного комплекса Кодекс/Техэксперт?" + Environment.NewLine + Environment.NewLine + "(текущая конфигурация будет сохранена)",
+                Dim answer = Await DialogManager.ShowMessageAsync(Me, "", "Переустановить текущую версию программного комплекса Кодекс/Техэксперт?" + Environment.NewLine + Environment.NewLine + "(текущая конфигурация будет сохранена)",
                                                          MessageDialogStyle.AffirmativeAndNegative, New MetroDialogSettings() With {.AffirmativeButtonText = " Переустановить ПК ", .NegativeButtonText = " Отменить ", .AnimateShow = True, .ColorScheme = MetroDialogColorScheme.Theme})
-                If Not res1 = MessageDialogResult.Affirmative Then Return False
+                If Not answer = MessageDialogResult.Affirmative Then Return False
             ElseIf VerCurrentPkConfigured > New Version(strVerPK) Then
-                Dim res1 = Await DialogManager.ShowMessageAsync(Me, "", ($"Внимание! Версия вашего программного комплекса Кодекс/Техэксперт свежее выбранной." +
+                Dim answer = Await DialogManager.ShowMessageAsync(Me, "", ($"Внимание! Версия вашего программного комплекса Кодекс/Техэксперт свежее выбранной." +
                                                                    Environment.NewLine + Environment.NewLine + $"Обратная совместимость при откате к предыдущей версии не гарантирована. Возможно, придётся восстановить резервные копии пользовательских данных из папки «backup»." +
                                                                    Environment.NewLine + Environment.NewLine + $"Всё равно откатить ПК к предыдущей версии {strVerPK}?"),
                                                              MessageDialogStyle.AffirmativeAndNegative, New MetroDialogSettings() With {.AffirmativeButtonText = " Откатить ПК ", .NegativeButtonText = " Отменить ", .AnimateShow = True, .ColorScheme = MetroDialogColorScheme.Theme})
-                If Not res1 = MessageDialogResult.Affirmative Then Return False
+                If Not answer = MessageDialogResult.Affirmative Then Return False
             End If
 
 
             ' Under UAC a non-elevated token is not in the Administrators role, so this fails
             ' unless the tool was started with "Run as administrator".
-            Dim ISElevatedFlag As WindowsIdentity = WindowsIdentity.GetCurrent()
-            Dim ISadmin As Boolean = New WindowsPrincipal(ISElevatedFlag).IsInRole(WindowsBuiltInRole.Administrator)
-            If Not ISadmin Then
+            Dim identity As WindowsIdentity = WindowsIdentity.GetCurrent()
+            Dim isAdmin As Boolean = New WindowsPrincipal(identity).IsInRole(WindowsBuiltInRole.Administrator)
+            If Not isAdmin Then
                 Await DialogManager.ShowMessageAsync(Me, "", ($"Обновление программного комплекса требует повышенных привилегий!" +
                                                          Environment.NewLine + Environment.NewLine + $"Запустите утилиту правой кнопкой мыши, выбрав в контекстном меню «Запуск от имени администратора»."))
                 Return False

@@ -19,20 +19,18 @@ Partial Public Class MainWindow
             ' The integrity check may not start while the update timer is on. The user is told and
             ' nothing else runs.
             If timerOn Then
-                Dim ctrl As MainWindow = Me
-                Await DialogManager.ShowMessageAsync(ctrl, "", "Во время проверки целостности баз данных таймер для запуска обновления должен находиться в выключенном состоянии!")
+                Await DialogManager.ShowMessageAsync(Me, "", "Во время проверки целостности баз данных таймер для запуска обновления должен находиться в выключенном состоянии!")
                 Exit Sub
 
 
             End If
 
-            Dim ctrl2 As MainWindow = Me
             Dim mySettings As MetroDialogSettings = New MetroDialogSettings()
             mySettings.AffirmativeButtonText = "Да"
             mySettings.NegativeButtonText = "Нет"
             mySettings.AnimateShow = True
             mySettings.ColorScheme = MetroDialogColorScheme.Theme
-            If Await (DialogManager.ShowMessageAsync(ctrl2, "", "Проверка целостности крупных файлов с применением алгоритма MD5 занимает длительное время и может влиять на производительность системы." + Environment.NewLine + Environment.NewLine + "Рекомендуем использовать эту функцию при возникновении ошибок в системе Кодекс/Техэксперт и подозрении на нарушенную структуру томов БД." + Environment.NewLine + Environment.NewLine + "Запустить проверку целостности БД?", MessageDialogStyle.AffirmativeAndNegative, mySettings)) = MessageDialogResult.Affirmative Then
+            If Await (DialogManager.ShowMessageAsync(Me, "", "Проверка целостности крупных файлов с применением алгоритма MD5 занимает длительное время и может влиять на производительность системы." + Environment.NewLine + Environment.NewLine + "Рекомендуем использовать эту функцию при возникновении ошибок в системе Кодекс/Техэксперт и подозрении на нарушенную структуру томов БД." + Environment.NewLine + Environment.NewLine + "Запустить проверку целостности БД?", MessageDialogStyle.AffirmativeAndNegative, mySettings)) = MessageDialogResult.Affirmative Then
                 ' This runs only on an explicit "Да". "Нет" or a dismissed dialog does nothing.
                 StartOrStop(2, False)
             End If
@@ -44,13 +42,11 @@ Partial Public Class MainWindow
     Private Async Sub detectOptions_Click(sender As Object, e As RoutedEventArgs)
         Try
             If String.IsNullOrWhiteSpace(_Settings.PathToPK) Then
-                Dim ctrl As MainWindow = Me
-                Await DialogManager.ShowMessageAsync(ctrl, "", "Для автоматического определения параметров необходимо указать путь к программному комплексу Кодекс/Техэксперт.")
+                Await DialogManager.ShowMessageAsync(Me, "", "Для автоматического определения параметров необходимо указать путь к программному комплексу Кодекс/Техэксперт.")
                 Exit Sub
             End If
             If Not Directory.Exists(_Settings.PathToPK) Then
-                Dim ctrl As MainWindow = Me
-                Await DialogManager.ShowMessageAsync(ctrl, "", "Укажите корректный путь к программному комплексу Кодекс/Техэксперт.")
+                Await DialogManager.ShowMessageAsync(Me, "", "Укажите корректный путь к программному комплексу Кодекс/Техэксперт.")
                 Exit Sub
             End If
 

@@ -92,13 +92,13 @@ Partial Public Class MainWindow
 
 
     Private Async Sub btnStart_Click(sender As Object, e As RoutedEventArgs) Handles btnStart.Click
-        Dim a = Await ShowMessageAsync("", "Запустить обновление баз данных?", MessageDialogStyle.AffirmativeAndNegative,
+        Dim answer = Await ShowMessageAsync("", "Запустить обновление баз данных?", MessageDialogStyle.AffirmativeAndNegative,
                                        New MetroDialogSettings With {.AffirmativeButtonText = "Да",
                                                                      .NegativeButtonText = "Нет",
                                                                          .AnimateShow = True,
                                                                          .ColorScheme = MetroDialogColorScheme.Theme})
         ' Only "Да" starts the run; "Нет" or dismissing the dialog does nothing.
-        If a = MessageDialogResult.Affirmative Then StartOrStop(0, False)
+        If answer = MessageDialogResult.Affirmative Then StartOrStop(0, False)
     End Sub
 
 

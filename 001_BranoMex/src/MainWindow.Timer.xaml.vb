@@ -43,12 +43,12 @@ Partial Public Class MainWindow
                 Me.Effect = blur
 
                 'Показываем экран таймера.
-                Dim _win As New TimerWindow
-                _win.Owner = Me
-                _win.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
+                Dim timerDialog As New TimerWindow
+                timerDialog.Owner = Me
+                timerDialog.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
                 ' ShowDialog blocks until the timer screen closes, so the blur is removed only
                 ' after that.
-                _win.ShowDialog()
+                timerDialog.ShowDialog()
 
                 'После закрытия экрана таймера - выключаем эффекты размытия фона.
                 Me.Effect = Nothing
