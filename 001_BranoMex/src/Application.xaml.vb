@@ -133,11 +133,11 @@ Class Application
                 ToDoKSLog()
                 'отправляем отчёт на веб-сервер
                 If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
-                    Dim ReportUser As String = "", ReportPassword As String = "", SelectedKSId As String = "", SelectedKSOption As String = "", SelectedULOption As String = ""
+                    Dim asrpUser As String = "", asrpPassword As String = "", orsHost As String = "", orsUser As String = "", orsPassword As String = ""
                     ' If credentials cannot be read, the error is logged and HealthControl still
                     ' runs with empty values.
-                    Try : GetReportAuth(ReportUser, ReportPassword, SelectedKSId, SelectedKSOption, SelectedULOption) : Catch ex As Exception : AddToLog(ex.Message, True, True, True) : End Try
-                    HealthControl(ReportUser, ReportPassword, 0, SelectedKSId, SelectedKSOption, SelectedULOption)
+                    Try : GetReportAuth(asrpUser, asrpPassword, orsHost, orsUser, orsPassword) : Catch ex As Exception : AddToLog(ex.Message, True, True, True) : End Try
+                    HealthControl(asrpUser, asrpPassword, 0, orsHost, orsUser, orsPassword)
                 End If
 
                 Throw New OperationCanceledException("")

@@ -340,14 +340,14 @@ Partial Module Cross_platform
                             ' The update number is read as a little-endian 16-bit value from bytes
                             ' 33 and 34 of the first block. For example, byte 33 = 16 and byte 34
                             ' = 2 give 2 * 256 + 16 = 528, which must equal tom.UN.
-                            Dim chType As String = bufferIO(34) * 256 + bufferIO(33)
-                            If chType <> tom.UN Then
+                            Dim serverUN As String = bufferIO(34) * 256 + bufferIO(33)
+                            If serverUN <> tom.UN Then
                                 _hasError = True
                                 _notError = False
                                 ' On a mismatch the method returns without creating or appending
                                 ' to destPath and without retrying. The caller sees the result
                                 ' only through _hasError.
-                                AddToLog(String.Format("{0} > файл на сервере (обн. № {1}) не соответствует требуемому (обн. № {2}).", tom.FN, chType, tom.UN), True, True, True)
+                                AddToLog(String.Format("{0} > файл на сервере (обн. № {1}) не соответствует требуемому (обн. № {2}).", tom.FN, serverUN, tom.UN), True, True, True)
                                 DownloadStopped()
                                 Return
                             Else

@@ -31,14 +31,14 @@ Partial Module Cross_platform
     Public Sub UpdateDB()
         ' This is True only when PathToPK has a Client subfolder. It is sent as netV and enables
         ' the products header and Add_compound.
-        Dim debugged As Boolean = False
-        Dim UserA As String = ""    'учётные данные АСРП
-        Dim PasswordA As String = "" 'учётные данные АСРП
+        Dim isNetVersion As Boolean = False
+        Dim asrpUser As String = ""    'учётные данные АСРП
+        Dim asrpPassword As String = "" 'учётные данные АСРП
         Dim UserF As String = ""    'учётные данные Рассыльщика
         Dim PasswordF As String = "" 'учётные данные Рассыльщика
-        Dim kServerURL As String = ""    'адрес сервера актуализации
-        Dim kServerU As String = ""    'учётные данные Сервера актуализации
-        Dim kServerP As String = ""    'учётные данные Сервера актуализации
+        Dim orsHost As String = ""    'адрес сервера актуализации
+        Dim orsUser As String = ""    'учётные данные Сервера актуализации
+        Dim orsPassword As String = ""    'учётные данные Сервера актуализации
 
         Dim errMsg As String = ""
         Dim dateOfPrice As String = ""
@@ -52,7 +52,7 @@ Partial Module Cross_platform
 
         If Not String.IsNullOrWhiteSpace(_Settings.PathToPK) Then
             If IO.Directory.Exists(IO.Path.Combine(_Settings.PathToPK, "Client")) Then
-                debugged = True
+                isNetVersion = True
             End If
         End If
 
@@ -63,7 +63,7 @@ Partial Module Cross_platform
         Using wc As New Net.WebClient With {.Proxy = _proxy, .Encoding = Text.Encoding.UTF8}
             Dim reqparm As New Specialized.NameValueCollection From {
                 {"id", _Settings.RegNumber},
-                {"netV", debugged},
+                {"netV", isNetVersion},
                 {"major", _thisVersion.Major},
                 {"minor", _thisVersion.Minor},
                 {"build", _thisVersion.Build},
@@ -80,23 +80,23 @@ Partial Module Cross_platform
 
             'копируем полученные от сервера заголовки
             If Not IsNothing(wc.ResponseHeaders("asru")) Then
-                UserA = wc.ResponseHeaders("asru")
+                asrpUser = wc.ResponseHeaders("asru")
             End If
             If Not IsNothing(wc.ResponseHeaders("asrp")) Then
-                PasswordA = wc.ResponseHeaders("asrp")
+                asrpPassword = wc.ResponseHeaders("asrp")
             End If
-            If String.IsNullOrWhiteSpace(UserA) OrElse String.IsNullOrWhiteSpace(PasswordA) Then
+            If String.IsNullOrWhiteSpace(asrpUser) OrElse String.IsNullOrWhiteSpace(asrpPassword) Then
                 AddToLog("ВНИМАНИЕ! Не удалось получить учётные данные АСРП.", True, True, True)
             End If
 
             If Not IsNothing(wc.ResponseHeaders("orsh")) Then
-                kServerURL = wc.ResponseHeaders("orsh")
+                orsHost = wc.ResponseHeaders("orsh")
             End If
             If Not IsNothing(wc.ResponseHeaders("orsu")) Then
-                kServerU = wc.ResponseHeaders("orsu")
+                orsUser = wc.ResponseHeaders("orsu")
             End If
             If Not IsNothing(wc.ResponseHeaders("orsp")) Then
-                kServerP = wc.ResponseHeaders("orsp")
+                orsPassword = wc.ResponseHeaders("orsp")
             End If
 
             ' The value is reset before reading, so nothing from an earlier run is reused. An
@@ -114,7 +114,7 @@ Partial Module Cross_platform
             If Not IsNothing(wc.ResponseHeaders("day")) Then
                 AddToLog("Получение обновлений будет доступно позже.", True, True, True)
                 If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then
-                    HealthControl(UserA, PasswordA, 0, kServerURL, kServerU, kServerP)
+                    HealthControl(asrpUser, asrpPassword, 0, orsHost, orsUser, orsPassword)
                 End If
                 _resultMsg = $"Результат: Получение обновлений в автоматическом режиме будет доступно с {wc.ResponseHeaders("day")} числа."
                 Exit Sub
@@ -147,7 +147,7 @@ Partial Module Cross_platform
             End If
 
             extInfo = String.Empty
-            If debugged Then
+            If isNetVersion Then
                 If Not IsNothing(wc.ResponseHeaders("products")) Then
                     extInfo = wc.ResponseHeaders("products")
                 End If
@@ -170,7 +170,7 @@ Partial Module Cross_platform
                                                  "Обратитесь к Вашему представителю для устранения данной проблемы.")
         End If
 
-        If debugged AndAlso Not String.IsNullOrWhiteSpace(_Settings.PathToPK) Then
+        If isNetVersion AndAlso Not String.IsNullOrWhiteSpace(_Settings.PathToPK) Then
             Add_compound(extInfo)
         End If
 
@@ -403,7 +403,7 @@ Partial Module Cross_platform
         If Not String.IsNullOrWhiteSpace(_Settings.KServerURL) Then 'сначала проверяем, не переданы ли через железку коннект к серверу актуализации
             ' This gives a short pause after the start before the status is reported.
             Sleep(3)
-            hcMsg = HealthControl(UserA, PasswordA, whatIsSetup, kServerURL, kServerU, kServerP)
+            hcMsg = HealthControl(asrpUser, asrpPassword, whatIsSetup, orsHost, orsUser, orsPassword)
         End If
 
         ' Code 4 is reported as 1 from here on.
