@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Refusals before any request, and the self-update of the window's start (job 10).</summary>
+''' <summary>Refusals before any request, and the self-update of the window's start.</summary>
 Public Class ClientTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Config.ini as the unattended start reads it (job 3: a config refusal).</summary>
+''' <summary>Config.ini as the unattended start reads it, and its refusal.</summary>
 Public Class ConfigTests
 
     <Fact>

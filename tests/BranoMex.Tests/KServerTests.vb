@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>The K-server's jobs: its log task, the health report of a second copy and the "Проверить" button.</summary>
+''' <summary>The K-server: its log task, the health report of a second copy and the "Проверить" button.</summary>
 Public Class KServerTests
 
     Private Shared Function ZipEntries(data As Byte()) As String()

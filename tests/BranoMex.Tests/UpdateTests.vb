@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>The unattended update (job 1), run as the "start" argument runs it.</summary>
+''' <summary>The unattended update, run as the "start" argument runs it.</summary>
 Public Class UpdateTests
 
     Private Shared Sub ServerSet(env As TestEnv)

@@ -6,7 +6,7 @@ using System.Threading;
 using Microsoft.CSharp;
 using Xunit;
 
-/// <summary>UpApp.exe run under Mono as the utility starts it (job 11).</summary>
+/// <summary>UpApp.exe run under Mono as the utility starts it.</summary>
 public class UpAppTests
 {
     // A stand-in for the updated tool: it writes the arguments it was started with into its working
