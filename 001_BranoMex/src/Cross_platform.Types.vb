@@ -85,8 +85,8 @@ Partial Module Cross_platform
             If l.Port = myPort Then Return False
         Next
 
-        Dim AllActivePorts() As System.Net.IPEndPoint = properties.GetActiveUdpListeners()
-        For Each l In AllActivePorts
+        Dim udpListeners() As System.Net.IPEndPoint = properties.GetActiveUdpListeners()
+        For Each l In udpListeners
             If l.Port = myPort Then Return False
         Next
 
